@@ -177,10 +177,6 @@ Partial Public Class Button
         gr = Graphics.FromHwnd(Me.Handle)
     End Sub
 
-    Private Sub Button_MouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
-        Me.OnClick(e)
-    End Sub
-
     Private Sub Button_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         Dim b As Bitmap = New Bitmap(Me.Width, Me.Height)
         Dim g As Graphics = Graphics.FromImage(b)

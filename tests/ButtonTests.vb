@@ -11,6 +11,10 @@ Public Class ButtonTests
         Public Sub Raise(name As String, e As EventArgs)
             GetType(Control).GetMethod("On" & name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Me, {e})
         End Sub
+        Public Sub Send(msg As Integer)
+            Dim m As Message = Message.Create(Handle, msg, IntPtr.Zero, New IntPtr(5 << 16 Or 5))
+            WndProc(m)
+        End Sub
         Private Sub Probe_Click(sender As Object, e As EventArgs) Handles Me.Click
             Clicks += 1
         End Sub
@@ -179,5 +183,13 @@ Public Class ButtonTests
         Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(55, 0).ToArgb())
         Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(0, 12).ToArgb())
         Assert.Equal(0, bmp.GetPixel(0, 0).A)
+    End Sub
+
+    <Fact>
+    Public Sub MouseClickRaisesClickOnce()
+        Dim b As Probe = Shown()
+        b.Send(&H201)
+        b.Send(&H202)
+        Assert.Equal(1, b.Clicks)
     End Sub
 End Class
