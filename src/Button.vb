@@ -70,11 +70,11 @@ Partial Public Class Button
         g.FillPie(b, r.X, r.Y + r.Height - d, d, d, 90, 90)
         g.FillPie(b, r.X + r.Width - d, r.Y + r.Height - d, d, d, 0, 90)
         ' Three bands cover what the four quarter-pies leave: a top strip between the corners, a
-        ' full-width middle of height Height-d, and a bottom strip. CInt rounds halves to even, so
-        ' an odd d leaves the strip heights off by one.
+        ' full-width middle of height Height-d from d \ 2, and a bottom strip of the d - d \ 2 rows
+        ' below it, so the bands meet for an odd d too.
         g.FillRectangle(b, CInt(r.X + d / 2), r.Y, r.Width - d, CInt(d / 2))
-        g.FillRectangle(b, r.X, CInt(r.Y + d / 2), r.Width, r.Height - d)
-        g.FillRectangle(b, CInt(r.X + d / 2), CInt(r.Y + r.Height - d / 2), r.Width - d, CInt(d / 2))
+        g.FillRectangle(b, r.X, r.Y + d \ 2, r.Width, r.Height - d)
+        g.FillRectangle(b, CInt(r.X + d / 2), r.Y + r.Height - d + d \ 2, r.Width - d, d - d \ 2)
 
         g.SmoothingMode = SM
     End Sub

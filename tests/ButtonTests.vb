@@ -192,4 +192,17 @@ Public Class ButtonTests
         b.Send(&H202)
         Assert.Equal(1, b.Clicks)
     End Sub
+
+    <Fact>
+    Public Sub OddDiameterFillsEveryRow()
+        For Each d As Integer In {9, 11}
+            Dim bmp As New Bitmap(111, 25)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                Call New iTunesButton.Button().FillRoundedRectangle(g, New Rectangle(0, 0, 110, 24), d, Brushes.Red)
+            End Using
+            For y As Integer = 0 To 23
+                Assert.True(bmp.GetPixel(55, y).A = 255, $"d = {d}: row {y} is not filled")
+            Next
+        Next
+    End Sub
 End Class
