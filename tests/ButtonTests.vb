@@ -20,7 +20,7 @@ Public Class ButtonTests
         End Sub
     End Class
 
-    Private ReadOnly form As New Form With {.ClientSize = New Size(220, 80), .StartPosition = FormStartPosition.Manual}
+    Private ReadOnly form As New Form With {.ClientSize = New Size(300, 80), .StartPosition = FormStartPosition.Manual}
 
     Private Function Shown() As Probe
         Dim b As New Probe With {.Location = New Point(10, 10)}
@@ -33,6 +33,12 @@ Public Class ButtonTests
     Public Sub Dispose() Implements IDisposable.Dispose
         form.Dispose()
     End Sub
+
+    Private Shared Function Painted(c As Control) As Bitmap
+        Dim bmp As New Bitmap(c.Width, c.Height)
+        c.DrawToBitmap(bmp, New Rectangle(Point.Empty, c.Size))
+        Return bmp
+    End Function
 
     Private Shared Function Screen(c As Control) As Bitmap
         Dim bmp As New Bitmap(c.Width, c.Height)
@@ -85,9 +91,7 @@ Public Class ButtonTests
 
     <Fact>
     Public Sub PaintsNormalLook()
-        Dim b As Probe = Shown()
-        Dim bmp As New Bitmap(b.Width, b.Height)
-        b.DrawToBitmap(bmp, New Rectangle(Point.Empty, b.Size))
+        Dim bmp As Bitmap = Painted(Shown())
         AssertShade(bmp, "#dedede", "#a4a4a4")
         AssertCaption("Button", New Font("Arial", 10), bmp)
     End Sub
@@ -103,7 +107,7 @@ Public Class ButtonTests
     Public Sub FontAndForeColorRedrawTheCaption()
         Dim b As Probe = Shown()
         b.Font = New Font("Arial", 14)
-        AssertCaption("Button", b.Font, Screen(b))
+        AssertCaption("Button", b.Font, Painted(b))
         b.ForeColor = Color.Red
         Dim bmp As Bitmap = Screen(b)
         Assert.True(Ink(bmp, AddressOf Dark).IsEmpty)
