@@ -33,8 +33,11 @@ Partial Public Class Button
         sf.Alignment = StringAlignment.Center
         sf.LineAlignment = StringAlignment.Center
 
+        Dim brush As New SolidBrush(_ForeColour)
         ' Centred both ways within the whole control.
-        gr.DrawString(text, _Font, New SolidBrush(_ForeColour), rect, sf)
+        gr.DrawString(text, _Font, brush, rect, sf)
+        brush.Dispose()
+        sf.Dispose()
     End Sub
 
     ''' <summary>
@@ -90,23 +93,33 @@ Partial Public Class Button
             Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
             Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#fefffe"), ColorTranslator.FromHtml("#dcdcdd"), LinearGradientMode.Vertical)
             FillRoundedRectangle(g, r, 10, gBrush)
-            DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#a5a5a5")))
+            Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#a5a5a5"))
+            DrawRoundedRectangle(g, r, 10, p)
+            p.Dispose()
+            gBrush.Dispose()
             ' DrawString reads the field, so grey is swapped in for the disabled text and the
             ' user's colour put back for later states.
             Dim _oldCol As Color = _ForeColour
             _ForeColour = Color.Gray
             DrawString(_Text, g)
             _ForeColour = _oldCol
+            g.Dispose()
             gr.DrawImage(b, 0, 0)
+            b.Dispose()
         Else
             Dim b As Bitmap = New Bitmap(Me.Width, Me.Height)
             Dim g As Graphics = Graphics.FromImage(b)
             Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
             Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#dedede"), ColorTranslator.FromHtml("#a4a4a4"), LinearGradientMode.Vertical)
             FillRoundedRectangle(g, r, 10, gBrush)
-            DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+            Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+            DrawRoundedRectangle(g, r, 10, p)
             DrawString(_Text, g)
+            p.Dispose()
+            gBrush.Dispose()
+            g.Dispose()
             gr.DrawImage(b, 0, 0)
+            b.Dispose()
         End If
     End Sub
 
@@ -116,9 +129,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#ffffff"), ColorTranslator.FromHtml("#bdbbbc"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_FontChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.FontChanged
@@ -141,9 +159,14 @@ Partial Public Class Button
             Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
             Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#858486"), ColorTranslator.FromHtml("#b5b6b6"), LinearGradientMode.Vertical)
             FillRoundedRectangle(g, r, 10, gBrush)
-            DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+            Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+            DrawRoundedRectangle(g, r, 10, p)
             DrawString(_Text, g)
+            p.Dispose()
+            gBrush.Dispose()
+            g.Dispose()
             gr.DrawImage(b, 0, 0)
+            b.Dispose()
         End If
     End Sub
 
@@ -154,9 +177,14 @@ Partial Public Class Button
             Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
             Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#dedede"), ColorTranslator.FromHtml("#a4a4a4"), LinearGradientMode.Vertical)
             FillRoundedRectangle(g, r, 10, gBrush)
-            DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+            Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+            DrawRoundedRectangle(g, r, 10, p)
             DrawString(_Text, g)
+            p.Dispose()
+            gBrush.Dispose()
+            g.Dispose()
             gr.DrawImage(b, 0, 0)
+            b.Dispose()
             ' Click is raised after the button is redrawn released, on Enter key up only.
             Me.OnClick(e)
         End If
@@ -168,9 +196,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#dedede"), ColorTranslator.FromHtml("#a4a4a4"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -183,9 +216,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#858486"), ColorTranslator.FromHtml("#b5b6b6"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_MouseEnter(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.MouseEnter
@@ -194,9 +232,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#ffffff"), ColorTranslator.FromHtml("#bdbbbc"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_MouseLeave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
@@ -205,9 +248,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#dedede"), ColorTranslator.FromHtml("#a4a4a4"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
@@ -218,9 +266,14 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#ffffff"), ColorTranslator.FromHtml("#bdbbbc"), LinearGradientMode.Vertical)
         FillRoundedRectangle(g, r, 10, gBrush)
-        DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(g, r, 10, p)
         DrawString(_Text, g)
+        p.Dispose()
+        gBrush.Dispose()
+        g.Dispose()
         gr.DrawImage(b, 0, 0)
+        b.Dispose()
     End Sub
 
     Private Sub Button_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
@@ -229,8 +282,11 @@ Partial Public Class Button
         Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#dedede"), ColorTranslator.FromHtml("#a4a4a4"), LinearGradientMode.Vertical)
         FillRoundedRectangle(e.Graphics, r, 10, gBrush)
-        DrawRoundedRectangle(e.Graphics, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+        Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+        DrawRoundedRectangle(e.Graphics, r, 10, p)
         DrawString(_Text, e.Graphics)
+        p.Dispose()
+        gBrush.Dispose()
     End Sub
 
     Private Sub Button_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Resize
@@ -242,9 +298,14 @@ Partial Public Class Button
             Dim r As Rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
             Dim gBrush As LinearGradientBrush = New LinearGradientBrush(r, ColorTranslator.FromHtml("#ffffff"), ColorTranslator.FromHtml("#bdbbbc"), LinearGradientMode.Vertical)
             FillRoundedRectangle(g, r, 10, gBrush)
-            DrawRoundedRectangle(g, r, 10, New System.Drawing.Pen(ColorTranslator.FromHtml("#727272")))
+            Dim p As Pen = New System.Drawing.Pen(ColorTranslator.FromHtml("#727272"))
+            DrawRoundedRectangle(g, r, 10, p)
             DrawString(_Text, g)
+            p.Dispose()
+            gBrush.Dispose()
+            g.Dispose()
             gr.DrawImage(b, 0, 0)
+            b.Dispose()
         Catch ex As Exception
         End Try
     End Sub
