@@ -9,6 +9,9 @@ Partial Class Button
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing AndAlso gr IsNot Nothing Then
+                gr.Dispose()
+            End If
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -23,6 +23,7 @@ Partial Public Class Button
             _Text = value
             Dim g As Graphics = Drawing.Graphics.FromHwnd(Me.Handle)
             g.SmoothingMode = SmoothingMode.HighSpeed
+            g.Dispose()
             Refresh()
         End Set
     End Property
