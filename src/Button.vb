@@ -100,10 +100,10 @@ Partial Public Class Button
             gBrush.Dispose()
             ' DrawString reads the field, so grey is swapped in for the disabled text and the
             ' user's colour put back for later states.
-            Dim _oldCol As Color = _ForeColour
+            Dim oldColour As Color = _ForeColour
             _ForeColour = Color.Gray
             DrawString(_Text, g)
-            _ForeColour = _oldCol
+            _ForeColour = oldColour
             g.Dispose()
             gr.DrawImage(b, 0, 0)
             b.Dispose()
